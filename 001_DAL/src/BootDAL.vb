@@ -1,0 +1,210 @@
+Imports System.Data
+Imports System.Data.SqlClient
+Imports System.Xml.Serialization
+
+''' <summary>
+''' Reads and saves boots through stored procedures. The public fields hold the objects built by the
+''' last DataSetToBootSet call.
+''' </summary>
+Public Class BootDAL
+    Inherits DLHelper
+
+    Dim objDALHelper As DLHelper = New DLHelper
+    Public oBootSet As BusinessEntity.BootSet
+    Public oHead As BusinessEntity.Head
+    Public oShell As BusinessEntity.Shell
+    Public oBoot As BusinessEntity.Boot
+    Public oHeadSet As BusinessEntity.HeadSet
+    Public oShellSet As BusinessEntity.ShellSet
+    ''' <summary>
+    ''' The procedure takes a vessel id and a data level, and this method always sends level 1.
+    ''' Errors from Open or Fill are caught and leave the DataSet unfilled.
+    ''' </summary>
+    Function GetAllBootsByVesselID(ByVal _iVesselID As Integer) As BusinessEntity.BootSet
+        Dim sqlCon As SqlConnection = objDALHelper.CreateDataConnection()
+        Dim sqlComm As SqlCommand = objDALHelper.CreateProcCmd("usp_UIBootOutputFullByVesselId", sqlCon)
+        Dim oDs As DataSet = New DataSet
+        Dim sqlDA As SqlDataAdapter = New SqlDataAdapter(sqlComm)
+
+        sqlComm.Parameters.Add("@VesselId", SqlDbType.Int)
+        sqlComm.Parameters("@VesselId").Value = _iVesselID
+
+        sqlComm.Parameters.Add("@DataLevel", SqlDbType.Int)
+        sqlComm.Parameters("@DataLevel").Value = 1
+
+
+        Dim oBoot As New BusinessEntity.Boot
+        Try
+            sqlCon.Open()
+            sqlDA.Fill(oDs)
+
+        Catch exc As Exception
+
+        Finally
+            If Not sqlCon.State = ConnectionState.Closed Then
+                sqlCon.Close()
+            End If
+
+            sqlCon = Nothing
+            sqlComm = Nothing
+            sqlDA = Nothing
+        End Try
+
+        ' Mapping works only from the filled DataSet, after the connection has been closed.
+        Return DataSetToBootSet(oDs)
+    End Function
+
+    ''' <summary>
+    ''' Returns the raw lookup DataSet. It comes back empty if opening or filling fails, because the
+    ''' exception is caught.
+    ''' </summary>
+    Public Function GetBootTypes() As DataSet
+
+        Dim sqlCon As SqlConnection = objDALHelper.CreateDataConnection()
+        Dim sqlComm As SqlCommand = objDALHelper.CreateProcCmd("usp_UIReturnBootFunctionTypeList", sqlCon)
+        Dim oDS As DataSet = New DataSet
+        Dim sqlDA As SqlDataAdapter = New SqlDataAdapter(sqlComm)
+
+        Try
+            sqlCon.Open()
+            sqlDA.Fill(oDS)
+
+        Catch exc As Exception
+
+        Finally
+            If Not sqlCon.State = ConnectionState.Closed Then
+                sqlCon.Close()
+            End If
+
+            sqlCon = Nothing
+            sqlComm = Nothing
+            sqlDA = Nothing
+        End Try
+
+        Return oDS
+
+    End Function
+
+  
+    Public Function SaveNewBoot(ByVal _oBootSet As BusinessEntity.BootSet) As Integer
+
+        Dim SqlCon As SqlConnection = objDALHelper.CreateDataConnection()
+        Dim sqlComm As SqlCommand = objDALHelper.CreateProcCmd("usp_UIBootCreate", SqlCon)
+        Dim sqlDA As SqlDataAdapter
+        SqlCon.Open()
+
+        For Each oBoot As BusinessEntity.Boot In _oBootSet
+            With sqlComm
+                sqlDA = New SqlDataAdapter(sqlComm)
+
+            End With
+            sqlComm.Parameters.Add("@NewBootId", SqlDbType.Int)
+            sqlComm.Parameters("@NewBootId").Direction = ParameterDirection.Output
+        Next
+
+        Try
+            sqlComm.ExecuteNonQuery()
+            Return sqlComm.Parameters("@NewBootId").Value
+        Catch exc As Exception
+            Return 0
+        Finally
+            If Not SqlCon.State = ConnectionState.Closed Then
+                SqlCon.Close()
+            End If
+
+            SqlCon = Nothing
+            sqlComm = Nothing
+            sqlDA = Nothing
+
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Returns True only when ExecuteNonQuery completes without an exception. Every boot sends data
+    ''' level 1.
+    ''' </summary>
+    Public Function UpdateBoot(ByVal _oBootSet As BusinessEntity.BootSet) As Boolean
+        Dim SqlCon As SqlConnection = objDALHelper.CreateDataConnection()
+        Dim sqlComm As SqlCommand = objDALHelper.CreateProcCmd("usp_UIBootUpdate", SqlCon)
+        Dim sqlDA As SqlDataAdapter
+
+
+        SqlCon.Open()
+        Dim n As Integer
+        For Each oBoot As BusinessEntity.Boot In _oBootSet
+            With sqlComm
+                sqlDA = New SqlDataAdapter(sqlComm)
+                .Parameters.Add("@HeadID", SqlDbType.Int)
+                .Parameters("@HeadID").Value = _oBootSet(n).oHeadSet(n).iHeadID
+                .Parameters.Add("@ShellID", SqlDbType.Int)
+                .Parameters("@ShellID").Value = _oBootSet(n).oShellSet(n).iShellID
+                .Parameters.Add("@BootID", SqlDbType.Int)
+                .Parameters("@BootID").Value = _oBootSet(n).iBootID
+
+                .Parameters.Add("@DataLevel", SqlDbType.Int)
+                .Parameters("@DataLevel").Value = 1
+            End With
+        Next
+        Dim bSuccess As Boolean = False
+        Try
+            sqlComm.ExecuteNonQuery()
+            bSuccess = True
+        Catch exc As Exception
+            bSuccess = False
+        Finally
+            If Not SqlCon.State = ConnectionState.Closed Then
+                SqlCon.Close()
+            End If
+
+            SqlCon = Nothing
+            sqlComm = Nothing
+            sqlDA = Nothing
+        End Try
+        Return bSuccess
+    End Function
+
+    ''' <summary>
+    ''' Table 1 drives the loop. The row at the same index in table 0 supplies BootID, so both
+    ''' tables must list boots in the same order, and table 0 needs at least as many rows.
+    ''' </summary>
+    Private Function DataSetToBootSet(ByVal oDS As DataSet) As BusinessEntity.BootSet
+        Dim iRows As Integer = 0
+        Dim oRow As DataRow
+        ' Each call replaces the public oBootSet. After the loop, oBoot, oHead and oShell still
+        ' refer to the last row's objects.
+        oBootSet = New BusinessEntity.BootSet
+        For Each oRow In oDS.Tables(1).Rows
+
+            oBoot = New BusinessEntity.Boot
+            oHead = New BusinessEntity.Head
+            oShell = New BusinessEntity.Shell
+
+            With oBoot
+                .iBootID = oDS.Tables(0).Rows(iRows).Item("BootID")
+            End With
+
+            With oHead
+                ' A null HeadId or ShellId becomes 0.
+                .iHeadID = ZeroIfNull(oDS.Tables(1).Rows(iRows).Item("HeadId"))
+            End With
+
+            With oShell
+                .iShellID = ZeroIfNull(oDS.Tables(1).Rows(iRows).Item("ShellId"))
+            End With
+
+            ' Each boot gets new sets holding exactly one head and one shell.
+            With oBoot
+                .oHeadSet = New BusinessEntity.HeadSet
+                .oShellSet = New BusinessEntity.ShellSet
+                .oHeadSet.Add(oHead)
+                .oShellSet.Add(oShell)
+            End With
+
+            oBootSet.Add(oBoot)
+
+            iRows += 1
+        Next
+        Return oBootSet
+    End Function
+End Class
