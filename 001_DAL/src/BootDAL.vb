@@ -16,18 +16,35 @@ Public Class BootDAL
     Public oBoot As BusinessEntity.Boot
     Public oHeadSet As BusinessEntity.HeadSet
     Public oShellSet As BusinessEntity.ShellSet
+    Function GetAllBootsByVesselID(ByVal _iVesselID As Integer) As BusinessEntity.BootSet
+        ' Mapping works only from the filled DataSet, after the connection has been closed.
+        Return DataSetToBootSet(FillBootData("usp_UIBootOutputFullByVesselId", "@VesselId", _iVesselID))
+    End Function
+
     ''' <summary>
-    ''' The procedure takes a vessel id and a data level, and this method always sends level 1.
+    ''' An unknown id gives a blank Boot, as GetHeadDataByHeadID does for heads.
+    ''' </summary>
+    Public Function GetBootDataByBootID(ByVal iBootID As Integer) As BusinessEntity.Boot
+        Dim oFoundBoot As New BusinessEntity.Boot
+        Try
+            oFoundBoot = DataSetToBootSet(FillBootData("usp_UIBootOutputFullByBootId", "@BootId", iBootID))(0)
+        Catch exc As Exception
+        End Try
+        Return oFoundBoot
+    End Function
+
+    ''' <summary>
+    ''' The procedure takes an id and a data level, and this method always sends level 1.
     ''' Errors from Open or Fill are caught and leave the DataSet unfilled.
     ''' </summary>
-    Function GetAllBootsByVesselID(ByVal _iVesselID As Integer) As BusinessEntity.BootSet
+    Private Function FillBootData(ByVal strProc As String, ByVal strIDParam As String, ByVal iID As Integer) As DataSet
         Dim sqlCon As SqlConnection = objDALHelper.CreateDataConnection()
-        Dim sqlComm As SqlCommand = objDALHelper.CreateProcCmd("usp_UIBootOutputFullByVesselId", sqlCon)
+        Dim sqlComm As SqlCommand = objDALHelper.CreateProcCmd(strProc, sqlCon)
         Dim oDs As DataSet = New DataSet
         Dim sqlDA As SqlDataAdapter = New SqlDataAdapter(sqlComm)
 
-        sqlComm.Parameters.Add("@VesselId", SqlDbType.Int)
-        sqlComm.Parameters("@VesselId").Value = _iVesselID
+        sqlComm.Parameters.Add(strIDParam, SqlDbType.Int)
+        sqlComm.Parameters(strIDParam).Value = iID
 
         sqlComm.Parameters.Add("@DataLevel", SqlDbType.Int)
         sqlComm.Parameters("@DataLevel").Value = 1
@@ -50,8 +67,7 @@ Public Class BootDAL
             sqlDA = Nothing
         End Try
 
-        ' Mapping works only from the filled DataSet, after the connection has been closed.
-        Return DataSetToBootSet(oDs)
+        Return oDs
     End Function
 
     ''' <summary>
@@ -96,7 +112,10 @@ Public Class BootDAL
         For Each oBoot As BusinessEntity.Boot In _oBootSet
             With sqlComm
                 sqlDA = New SqlDataAdapter(sqlComm)
-
+                .Parameters.Add("@HeadID", SqlDbType.Int)
+                .Parameters("@HeadID").Value = oBoot.oHeadSet(0).iHeadID
+                .Parameters.Add("@ShellID", SqlDbType.Int)
+                .Parameters("@ShellID").Value = oBoot.oShellSet(0).iShellID
             End With
             sqlComm.Parameters.Add("@NewBootId", SqlDbType.Int)
             sqlComm.Parameters("@NewBootId").Direction = ParameterDirection.Output

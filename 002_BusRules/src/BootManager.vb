@@ -11,7 +11,7 @@ Public Class BootManager
 
 
     Public Function GetAllMaterials() As DataSet
-
+        Return New HeadDAL().GetAllMaterials()
     End Function
 
     Public Function GetAllBootsByVesselID(ByVal iVesselID As Integer) As BootSet
@@ -19,7 +19,7 @@ Public Class BootManager
     End Function
 
     Public Function SaveNewMaterial(ByVal strMaterialName As String, Optional ByVal strMaterialDescription As String = "", Optional ByVal strComments As String = "") As Boolean
-
+        Return (New HeadDAL().SaveNewMaterial(strMaterialName, strMaterialDescription, strComments))
     End Function
 
     Public Function SaveNewBoot(ByVal _oBootSet As BootSet) As Boolean
@@ -31,24 +31,21 @@ Public Class BootManager
     End Function
 
     ''' <summary>
-    ''' Returns True for any text, including empty or non-numeric input.
+    ''' True when the text is a number greater than zero.
     ''' </summary>
     Public Function ValidateDiameter(ByVal strDiameterText As String) As Boolean
-        Return True
+        Return IsNumeric(strDiameterText) AndAlso CDbl(strDiameterText) > 0
 
     End Function
 
-    ''' <summary>
-    ''' Same as the diameter check: no text is rejected.
-    ''' </summary>
     Public Function ValidateThickness(ByVal strThicknessText As String) As Boolean
-        Return True
+        Return IsNumeric(strThicknessText) AndAlso CDbl(strThicknessText) > 0
 
     End Function
 
 
     Public Function GetBootDataByBootID(ByVal iBootID As Integer) As Boot
-
+        Return oDal.GetBootDataByBootID(iBootID)
     End Function
 
     Public Function GetBootTypes() As DataSet

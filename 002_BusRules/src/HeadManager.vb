@@ -46,15 +46,15 @@ Public Class HeadManager
     End Function
 
     ''' <summary>
-    ''' Returns True for any text, including empty or non-numeric input.
+    ''' True when the text is a number greater than zero.
     ''' </summary>
     Public Function ValidateDiameter(ByVal strDiameterText As String) As Boolean
-        Return True
+        Return IsNumeric(strDiameterText) AndAlso CDbl(strDiameterText) > 0
 
     End Function
 
     Public Function ValidateThickness(ByVal strThicknessText As String) As Boolean
-        Return True
+        Return IsNumeric(strThicknessText) AndAlso CDbl(strThicknessText) > 0
 
     End Function
 
