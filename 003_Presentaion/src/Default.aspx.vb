@@ -78,26 +78,29 @@ Partial Class _Default
 
     End Sub
 
-    Public Sub CancelAddNewBoot()
+    ''' <summary>
+    ''' Hides the new-boot controls; with bAddNewBoot True it does the reverse, for the add button.
+    ''' </summary>
+    Public Sub CancelAddNewBoot(Optional ByVal bAddNewBoot As Boolean = False)
         Dim lblEnterBoot As Label = grdBoots.FooterRow.FindControl("lblEnterBoot")
-        lblEnterBoot.Visible = False
+        lblEnterBoot.Visible = bAddNewBoot
 
         Dim cboNewBootType As DropDownList = CType(grdBoots.FooterRow.FindControl("cboNewBootType"), DropDownList)
-        cboNewBootType.Visible = False
+        cboNewBootType.Visible = bAddNewBoot
 
         Dim ibtnAddNewBoot As ImageButton = CType(grdBoots.FooterRow.FindControl("ibtnAddNewBoot"), ImageButton)
-        ibtnAddNewBoot.Visible = True
+        ibtnAddNewBoot.Visible = Not bAddNewBoot
 
         Dim ibtnSaveNewBoot As ImageButton = grdBoots.FooterRow.FindControl("ibtnSaveNewBoot")
-        ibtnSaveNewBoot.Visible = False
+        ibtnSaveNewBoot.Visible = bAddNewBoot
 
         Dim ibtnCancelNewBoot As ImageButton = CType(grdBoots.FooterRow.FindControl("ibtnCancelNewBoot"), ImageButton)
-        ibtnCancelNewBoot.Visible = False
+        ibtnCancelNewBoot.Visible = bAddNewBoot
 
         For Each oNavRow As GridViewRow In grdBoots.Rows
             If oNavRow.RowType = DataControlRowType.DataRow Then
                 Dim ibtnEditBootRow As ImageButton = CType(oNavRow.FindControl("ibtnEditBootRow"), ImageButton)
-                ibtnEditBootRow.Enabled = True
+                ibtnEditBootRow.Enabled = Not bAddNewBoot
             End If
         Next
     End Sub
@@ -173,6 +176,7 @@ Partial Class _Default
             hfShellID = CType(oNavRow.FindControl("hfShellID"), HiddenField)
 
             If oNavRow.RowIndex = iCurrentIndex Then
+                oBoot.iBootID = CType(hfBootID.Value, Integer)
                 With oHead
                     ' Unlike SaveNewBoot, an empty hidden field is not mapped to 0 here. The
                     ' edited row must hold numeric IDs, or CType throws InvalidCastException.
@@ -245,6 +249,14 @@ Partial Class _Default
         Dim sCommand As String
 
         sCommand = e.CommandName
+        Select Case sCommand
+            Case "EnableControlsforEdit" : EnableControlsforEdit(e.CommandArgument)
+            Case "SaveBootRow" : SaveBootRow(e.CommandArgument)
+            Case "CancelEditBootRow" : CancelEditBootRow(e.CommandArgument)
+            Case "AddNewBoot" : CancelAddNewBoot(True)
+            Case "SaveNewBoot" : SaveNewBoot()
+            Case "CancelAddNewBoot" : CancelAddNewBoot()
+        End Select
     End Sub
 
     Private Sub grdBoots_RowDataBound(sender As System.Object, _
@@ -253,6 +265,7 @@ Partial Class _Default
 
         Dim iNumRows As Integer = 0
         Dim oHeadMgr As New HeadManager
+        Dim oLists As New Dictionary(Of String, DataSet)
 
         Dim oRow As GridViewRow
 
@@ -261,8 +274,17 @@ Partial Class _Default
         Next
 
         If (e.Row.RowType = DataControlRowType.Footer) Then
-
+            oLists.Add("cboNewBootType", _oBootManager.GetBootTypes())
+        ElseIf e.Row.RowType = DataControlRowType.DataRow Then
+            oLists.Add("cboBootType", _oBootManager.GetBootTypes())
+            oLists.Add("cboListHeadLocations", oHeadMgr.GetAllLocations())
+            oLists.Add("cboHeadShape", oHeadMgr.GetAllShapes())
         End If
+        For Each oList As KeyValuePair(Of String, DataSet) In oLists
+            Dim cboList As DropDownList = e.Row.FindControl(oList.Key)
+            cboList.DataSource = oList.Value
+            cboList.DataBind()
+        Next
     End Sub
 
     Public Function GetHeadID() As String
