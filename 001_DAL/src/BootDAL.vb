@@ -16,6 +16,7 @@ Public Class BootDAL
     Public oBoot As BusinessEntity.Boot
     Public oHeadSet As BusinessEntity.HeadSet
     Public oShellSet As BusinessEntity.ShellSet
+
     Function GetAllBootsByVesselID(ByVal _iVesselID As Integer) As BusinessEntity.BootSet
         ' Mapping works only from the filled DataSet, after the connection has been closed.
         Return DataSetToBootSet(FillBootData("usp_UIBootOutputFullByVesselId", "@VesselId", _iVesselID))
