@@ -20,6 +20,11 @@ Partial Class _Default
     Dim _oShellManager As New ShellManager
     Dim _oBoot As New Boot
     Dim _iVesselID As Integer
+    ''' <summary>
+    ''' The lookup DataSet of each drop-down list on the grid, by control id, read once per request
+    ''' by the first grdBoots_RowDataBound.
+    ''' </summary>
+    Dim _oLookupLists As Dictionary(Of String, DataSet)
 
 #End Region
 
@@ -265,7 +270,6 @@ Partial Class _Default
 
         Dim iNumRows As Integer = 0
         Dim oHeadMgr As New HeadManager
-        Dim oLists As New Dictionary(Of String, DataSet)
 
         Dim oRow As GridViewRow
 
@@ -273,17 +277,19 @@ Partial Class _Default
             iNumRows = iNumRows + 1
         Next
 
-        If (e.Row.RowType = DataControlRowType.Footer) Then
-            oLists.Add("cboNewBootType", _oBootManager.GetBootTypes())
-        ElseIf e.Row.RowType = DataControlRowType.DataRow Then
-            oLists.Add("cboBootType", _oBootManager.GetBootTypes())
-            oLists.Add("cboListHeadLocations", oHeadMgr.GetAllLocations())
-            oLists.Add("cboHeadShape", oHeadMgr.GetAllShapes())
+        If _oLookupLists Is Nothing Then
+            Dim oBootTypes As DataSet = _oBootManager.GetBootTypes()
+            _oLookupLists = New Dictionary(Of String, DataSet) From {
+                {"cboBootType", oBootTypes}, {"cboNewBootType", oBootTypes},
+                {"cboListHeadLocations", oHeadMgr.GetAllLocations()}, {"cboHeadShape", oHeadMgr.GetAllShapes()}}
         End If
-        For Each oList As KeyValuePair(Of String, DataSet) In oLists
+        ' Data rows hold the first three lists and the footer the last; other rows hold none.
+        For Each oList As KeyValuePair(Of String, DataSet) In _oLookupLists
             Dim cboList As DropDownList = e.Row.FindControl(oList.Key)
-            cboList.DataSource = oList.Value
-            cboList.DataBind()
+            If cboList IsNot Nothing Then
+                cboList.DataSource = oList.Value
+                cboList.DataBind()
+            End If
         Next
     End Sub
 
