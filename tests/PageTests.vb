@@ -72,7 +72,8 @@ Public Class PageTests
 
     <Fact>
     Public Sub EditThenSaveStoresTheRowAndLocksIt()
-        Dim strPage As String = Press(Open(), Names(Open(), "ibtnEditBootRow")(1))
+        Dim strPage As String = Open()
+        strPage = Press(strPage, Names(strPage, "ibtnEditBootRow")(1))
         Assert.Single(Names(strPage, "ibtnSaveBootRow"))
         Assert.Single(Names(strPage, "cboListHeadLocations"), Function(n) Not Regex.IsMatch(strPage, "name=""" & Regex.Escape(n) & """[^>]*(aspNetDisabled|disabled=)"))
         Dim oChanges As New NameValueCollection From {{Names(strPage, "hfShellID")(1), "1"}}
@@ -87,7 +88,8 @@ Public Class PageTests
 
     <Fact>
     Public Sub EditThenCancelLocksTheRowWithoutSaving()
-        Dim strPage As String = Press(Open(), Names(Open(), "ibtnEditBootRow")(0))
+        Dim strPage As String = Open()
+        strPage = Press(strPage, Names(strPage, "ibtnEditBootRow")(0))
         Dim oChanges As New NameValueCollection From {{Names(strPage, "hfShellID")(0), "2"}}
         strPage = Press(strPage, Names(strPage, "ibtnCancelEditBootRow")(0), oChanges)
         Assert.Empty(Names(strPage, "ibtnSaveBootRow"))
