@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports DAL
 Imports Xunit
 
@@ -24,5 +25,12 @@ Public Class DLHelperTests
         Assert.Equal(7, oHelper.NothingIfNull(7))
         Assert.Equal(0.0, oHelper.ZeroIfNull(DBNull.Value))
         Assert.Equal(5, oHelper.ZeroIfNull(5))
+    End Sub
+
+    <Fact>
+    Public Sub AppendParameterSendsItsValue()
+        Dim oCmd As New SqlCommand
+        oHelper.AppendParameter(oCmd, "@HeadId", 7, SqlDbType.Int, 4)
+        Assert.Equal(7, oCmd.Parameters("@HeadId").Value)
     End Sub
 End Class

@@ -37,6 +37,29 @@ Public Class BootManagerTests
     End Sub
 
     <Fact>
+    Public Sub SetsOfTwoBootsAreSavedAndUpdatedBootByBoot()
+        Dim oBootSet As BootSet = NewBootSet(3, 1)
+        oBootSet.Add(NewBootSet(3, 2)(0))
+        Dim iBefore As Integer = oManager.GetAllBootsByVesselID(31).Count
+        Assert.True(oManager.SaveNewBoot(oBootSet))
+        Dim oBoots As BootSet = oManager.GetAllBootsByVesselID(31)
+        Assert.Equal(iBefore + 2, oBoots.Count)
+        oBootSet = NewBootSet(3, 3, oBoots(oBoots.Count - 2).iBootID)
+        oBootSet.Add(NewBootSet(3, 3, oBoots(oBoots.Count - 1).iBootID)(0))
+        Assert.True(oManager.UpdateBoot(oBootSet))
+        Assert.All(oBootSet.Cast(Of Boot)(), Sub(b) Assert.Equal(3, oManager.GetBootDataByBootID(b.iBootID).oShellSet(0).iShellID))
+    End Sub
+
+    <Fact>
+    Public Sub ABootBuiltFromSetsHoldsThem()
+        Dim oHeadSet As New HeadSet From {New Head(2)}
+        Dim oShellSet As New ShellSet From {New Shell(3)}
+        Dim oBoot As New Boot(oHeadSet, oShellSet, 4, 1, 30)
+        Assert.Equal({2, 3, 4}, {oBoot.oHeadSet(0).iHeadID, oBoot.oShellSet(0).iShellID, oBoot.iBootID})
+        Assert.Equal({1, 1}, {oBoot.oHeadSet.Count, oBoot.oShellSet.Count})
+    End Sub
+
+    <Fact>
     Public Sub UpdateSetsTheBootsHeadAndShell()
         Assert.True(oManager.UpdateBoot(NewBootSet(3, 2, 3)))
         Assert.Equal(2, oManager.GetBootDataByBootID(3).oShellSet(0).iShellID)
@@ -99,7 +122,7 @@ Public Class HeadAndShellManagerTests
         Assert.Equal({1, 2}, oManager.GetAllHeadsByVesselID(30).Cast(Of Head)().Select(Function(h) h.iHeadID).Take(2))
         Assert.Equal(1, oManager.GetHeadDataByHeadID(1).iHeadID)
         Assert.Equal(0, oManager.GetHeadDataByHeadID(999999).iHeadID)
-        Dim oHeadSet As New HeadSet From {New Head(1)}
+        Dim oHeadSet As New HeadSet From {New Head(1), New Head(2)}
         Assert.True(oManager.SaveNewHead(oHeadSet))
         Assert.True(oManager.UpdateHead(oHeadSet))
     End Sub
@@ -110,7 +133,7 @@ Public Class HeadAndShellManagerTests
         Assert.Equal({1, 2}, oManager.GetAllShellsByVesselID(30).Cast(Of Shell)().Select(Function(s) s.iShellID).Take(2))
         Assert.Equal(2, oManager.GetShellDataByShellID(2).iShellID)
         Assert.Equal(0, oManager.GetShellDataByShellID(999999).iShellID)
-        Dim oShellSet As New ShellSet From {New Shell(1)}
+        Dim oShellSet As New ShellSet From {New Shell(1), New Shell(2)}
         Assert.True(oManager.SaveNewShell(oShellSet))
         Assert.True(oManager.UpdateShell(oShellSet))
     End Sub

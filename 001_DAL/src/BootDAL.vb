@@ -36,7 +36,7 @@ Public Class BootDAL
 
     ''' <summary>
     ''' The procedure takes an id and a data level, and this method always sends level 1.
-    ''' Errors from Open or Fill are caught and leave the DataSet unfilled.
+    ''' Errors from Open or Fill reach the caller once the connection is closed.
     ''' </summary>
     Private Function FillBootData(ByVal strProc As String, ByVal strIDParam As String, ByVal iID As Integer) As DataSet
         Dim sqlCon As SqlConnection = objDALHelper.CreateDataConnection()
@@ -57,7 +57,7 @@ Public Class BootDAL
             sqlDA.Fill(oDs)
 
         Catch exc As Exception
-
+            Throw
         Finally
             If Not sqlCon.State = ConnectionState.Closed Then
                 sqlCon.Close()
@@ -110,20 +110,21 @@ Public Class BootDAL
         Dim sqlDA As SqlDataAdapter
         SqlCon.Open()
 
-        For Each oBoot As BusinessEntity.Boot In _oBootSet
-            With sqlComm
-                sqlDA = New SqlDataAdapter(sqlComm)
-                .Parameters.Add("@HeadID", SqlDbType.Int)
-                .Parameters("@HeadID").Value = oBoot.oHeadSet(0).iHeadID
-                .Parameters.Add("@ShellID", SqlDbType.Int)
-                .Parameters("@ShellID").Value = oBoot.oShellSet(0).iShellID
-            End With
-            sqlComm.Parameters.Add("@NewBootId", SqlDbType.Int)
-            sqlComm.Parameters("@NewBootId").Direction = ParameterDirection.Output
-        Next
-
+        ' Each boot is created by its own call; the new id of the last one is returned.
         Try
-            sqlComm.ExecuteNonQuery()
+            For Each oBoot As BusinessEntity.Boot In _oBootSet
+                With sqlComm
+                    .Parameters.Clear()
+                    sqlDA = New SqlDataAdapter(sqlComm)
+                    .Parameters.Add("@HeadID", SqlDbType.Int)
+                    .Parameters("@HeadID").Value = oBoot.oHeadSet(0).iHeadID
+                    .Parameters.Add("@ShellID", SqlDbType.Int)
+                    .Parameters("@ShellID").Value = oBoot.oShellSet(0).iShellID
+                End With
+                sqlComm.Parameters.Add("@NewBootId", SqlDbType.Int)
+                sqlComm.Parameters("@NewBootId").Direction = ParameterDirection.Output
+                sqlComm.ExecuteNonQuery()
+            Next
             Return sqlComm.Parameters("@NewBootId").Value
         Catch exc As Exception
             Return 0
@@ -141,8 +142,8 @@ Public Class BootDAL
     End Function
 
     ''' <summary>
-    ''' Returns True only when ExecuteNonQuery completes without an exception. Every boot sends data
-    ''' level 1.
+    ''' Returns True only when every boot's ExecuteNonQuery completes without an exception. Every boot
+    ''' sends data level 1.
     ''' </summary>
     Public Function UpdateBoot(ByVal _oBootSet As BusinessEntity.BootSet) As Boolean
         Dim SqlCon As SqlConnection = objDALHelper.CreateDataConnection()
@@ -152,23 +153,25 @@ Public Class BootDAL
 
         SqlCon.Open()
         Dim n As Integer
-        For Each oBoot As BusinessEntity.Boot In _oBootSet
-            With sqlComm
-                sqlDA = New SqlDataAdapter(sqlComm)
-                .Parameters.Add("@HeadID", SqlDbType.Int)
-                .Parameters("@HeadID").Value = _oBootSet(n).oHeadSet(n).iHeadID
-                .Parameters.Add("@ShellID", SqlDbType.Int)
-                .Parameters("@ShellID").Value = _oBootSet(n).oShellSet(n).iShellID
-                .Parameters.Add("@BootID", SqlDbType.Int)
-                .Parameters("@BootID").Value = _oBootSet(n).iBootID
-
-                .Parameters.Add("@DataLevel", SqlDbType.Int)
-                .Parameters("@DataLevel").Value = 1
-            End With
-        Next
         Dim bSuccess As Boolean = False
         Try
-            sqlComm.ExecuteNonQuery()
+            For Each oBoot As BusinessEntity.Boot In _oBootSet
+                With sqlComm
+                    .Parameters.Clear()
+                    sqlDA = New SqlDataAdapter(sqlComm)
+                    .Parameters.Add("@HeadID", SqlDbType.Int)
+                    .Parameters("@HeadID").Value = _oBootSet(n).oHeadSet(0).iHeadID
+                    .Parameters.Add("@ShellID", SqlDbType.Int)
+                    .Parameters("@ShellID").Value = _oBootSet(n).oShellSet(0).iShellID
+                    .Parameters.Add("@BootID", SqlDbType.Int)
+                    .Parameters("@BootID").Value = _oBootSet(n).iBootID
+
+                    .Parameters.Add("@DataLevel", SqlDbType.Int)
+                    .Parameters("@DataLevel").Value = 1
+                End With
+                sqlComm.ExecuteNonQuery()
+                n += 1
+            Next
             bSuccess = True
         Catch exc As Exception
             bSuccess = False

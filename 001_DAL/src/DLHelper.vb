@@ -63,8 +63,8 @@ Public Class DLHelper
             If String.Compare("datetime", ParamValue.GetType().Name, True) = 0 Or _
                  String.Compare("date", ParamValue.GetType().Name, True) = 0 Then
                 If ParamValue Is Nothing Then ParamValue = Nothing
-                param.Value = ParamValue
             End If
+            param.Value = ParamValue
 
             param.Size = Size
             param.SqlDbType = ParamType

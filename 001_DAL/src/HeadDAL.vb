@@ -42,7 +42,8 @@ Public Class HeadDAL
     End Function
 
     ''' <summary>
-    ''' The procedure takes only the vessel id. Errors from Open or Fill are caught here.
+    ''' The procedure takes only the vessel id. Errors from Open or Fill reach the caller once the
+    ''' connection is closed.
     ''' </summary>
     Function GetAllHeadsByVesselID(ByVal _iVesselID As Integer) As BusinessEntity.HeadSet
         Dim sqlCon As SqlConnection = objDALHelper.CreateDataConnection()
@@ -60,7 +61,7 @@ Public Class HeadDAL
             sqlDA.Fill(oDS)
 
         Catch exc As Exception
-
+            Throw
         Finally
             If Not sqlCon.State = ConnectionState.Closed Then
                 sqlCon.Close()
@@ -82,17 +83,18 @@ Public Class HeadDAL
         Dim sqlDA As SqlDataAdapter
         SqlCon.Open()
 
-        For Each oHead As BusinessEntity.Head In _oHeadSet
-            With sqlComm
-                sqlDA = New SqlDataAdapter(sqlComm)
-
-            End With
-            sqlComm.Parameters.Add("@NewHeadId", SqlDbType.Int)
-            sqlComm.Parameters("@NewHeadId").Direction = ParameterDirection.Output
-        Next
-
+        ' Each head is added by its own call; the new id of the last one is returned.
         Try
-            sqlComm.ExecuteNonQuery()
+            For Each oHead As BusinessEntity.Head In _oHeadSet
+                With sqlComm
+                    .Parameters.Clear()
+                    sqlDA = New SqlDataAdapter(sqlComm)
+
+                End With
+                sqlComm.Parameters.Add("@NewHeadId", SqlDbType.Int)
+                sqlComm.Parameters("@NewHeadId").Direction = ParameterDirection.Output
+                sqlComm.ExecuteNonQuery()
+            Next
             Return sqlComm.Parameters("@NewHeadId").Value
         Catch exc As Exception
             Return 0
@@ -249,7 +251,7 @@ Public Class HeadDAL
     End Function
 
     ''' <summary>
-    ''' Returns True only when ExecuteNonQuery completes without an exception.
+    ''' Returns True only when every head's ExecuteNonQuery completes without an exception.
     ''' </summary>
     Public Function UpdateHead(ByVal _oHeadSet As BusinessEntity.HeadSet) As Boolean
         Dim SqlCon As SqlConnection = objDALHelper.CreateDataConnection()
@@ -258,16 +260,18 @@ Public Class HeadDAL
 
         SqlCon.Open()
         Dim n As Integer
-        For Each oHead As BusinessEntity.Head In _oHeadSet
-            With sqlComm
-                sqlDA = New SqlDataAdapter(sqlComm)
-                .Parameters.Add("@HeadId", SqlDbType.Int)
-                .Parameters("@HeadId").Value = _oHeadSet(n).iHeadID
-            End With
-        Next
         Dim bSuccess As Boolean = False
         Try
-            sqlComm.ExecuteNonQuery()
+            For Each oHead As BusinessEntity.Head In _oHeadSet
+                With sqlComm
+                    .Parameters.Clear()
+                    sqlDA = New SqlDataAdapter(sqlComm)
+                    .Parameters.Add("@HeadId", SqlDbType.Int)
+                    .Parameters("@HeadId").Value = _oHeadSet(n).iHeadID
+                End With
+                sqlComm.ExecuteNonQuery()
+                n += 1
+            Next
             bSuccess = True
         Catch exc As Exception
             bSuccess = False

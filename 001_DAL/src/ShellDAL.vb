@@ -87,30 +87,32 @@ Public Class ShellDAL
         Dim iUserId As Integer
         Dim oDA As SqlClient.SqlDataAdapter
         Dim i As Integer
-        For Each oShell As BusinessEntity.Shell In _oShellSet
-            With oCmd
-                oDA = New SqlClient.SqlDataAdapter(oCmd)
-                oCmd.Parameters.Add("@ShellId", SqlDbType.Int)
-                oCmd.Parameters("@ShellId").Value = _oShellSet.Item(i).iShellID
 
-                ' The user id is fixed at 1 and sent as NVarChar, so the procedure receives the
-                ' text "1".
-                iUserId = 1
-
-                oCmd.Parameters.Add("@UserId", SqlDbType.NVarChar, 256)
-                oCmd.Parameters("@UserId").Value = iUserId
-
-
-            End With
-        Next
-
-        ' Any exception during the call is swallowed, so False is the caller's only sign of
+        ' Any exception during the calls is swallowed, so False is the caller's only sign of
         ' failure.
         bStatus = False
         Try
+            For Each oShell As BusinessEntity.Shell In _oShellSet
+                With oCmd
+                    oCmd.Parameters.Clear()
+                    oDA = New SqlClient.SqlDataAdapter(oCmd)
+                    oCmd.Parameters.Add("@ShellId", SqlDbType.Int)
+                    oCmd.Parameters("@ShellId").Value = _oShellSet.Item(i).iShellID
 
-            ' This runs once, after the loop, with the parameters the loop added.
-            oCmd.ExecuteNonQuery()
+                    ' The user id is fixed at 1 and sent as NVarChar, so the procedure receives the
+                    ' text "1".
+                    iUserId = 1
+
+                    oCmd.Parameters.Add("@UserId", SqlDbType.NVarChar, 256)
+                    oCmd.Parameters("@UserId").Value = iUserId
+
+
+                End With
+
+                ' This runs once for each shell, with the parameters added for it.
+                oCmd.ExecuteNonQuery()
+                i += 1
+            Next
             bStatus = True
 
         Catch ex As Exception
@@ -137,23 +139,25 @@ Public Class ShellDAL
         oConn.Open()
 
         Dim oDA As SqlClient.SqlDataAdapter
-        For Each oShell As BusinessEntity.Shell In _oShellSet
-            With oCmd
-                oDA = New SqlClient.SqlDataAdapter(oCmd)
+
+        ' Each shell is added by its own call; the new id of the last one is returned.
+        Try
+            For Each oShell As BusinessEntity.Shell In _oShellSet
+                With oCmd
+                    oCmd.Parameters.Clear()
+                    oDA = New SqlClient.SqlDataAdapter(oCmd)
                 
 
-                Dim iUserId As Integer = 1  '** Default
-                oCmd.Parameters.Add("@UserId", SqlDbType.NVarChar,256)
-                oCmd.Parameters("@UserId").Value = iUserId
+                    Dim iUserId As Integer = 1  '** Default
+                    oCmd.Parameters.Add("@UserId", SqlDbType.NVarChar,256)
+                    oCmd.Parameters("@UserId").Value = iUserId
 
-                oCmd.Parameters.Add("@NewShellId", SqlDbType.Int)
-                oCmd.Parameters("@NewShellId").Direction = ParameterDirection.Output
+                    oCmd.Parameters.Add("@NewShellId", SqlDbType.Int)
+                    oCmd.Parameters("@NewShellId").Direction = ParameterDirection.Output
 
-            End With
-        Next
-
-        Try
-            oCmd.ExecuteNonQuery()
+                End With
+                oCmd.ExecuteNonQuery()
+            Next
             Return oCmd.Parameters("@NewShellId").Value
         Catch ex As Exception
             ' A return of 0 means the shell was not saved, because the exception is not passed on.
@@ -220,6 +224,7 @@ Public Class ShellDAL
             oDA.Fill(oDS)
 
         Catch ex As Exception
+            Throw
         Finally
             If oConn.State <> ConnectionState.Closed Then
                 oConn.Close()
@@ -229,8 +234,7 @@ Public Class ShellDAL
             oDA = Nothing
         End Try
 
-        ' This runs outside the Try, so if the fill failed and oDS has no table, Tables(0) throws
-        ' to the caller.
+        ' This runs outside the Try, only after a fill that did not fail.
         Return DataSetToShellSet(oDS)
 
     End Function

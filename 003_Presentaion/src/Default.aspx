@@ -31,10 +31,10 @@
     <asp:TemplateField HeaderText="Head">
       <ItemTemplate>
         <asp:DropDownList ID="cboListHeadLocations" runat="server" DataTextField="Name" DataValueField="ID" Enabled="false" />
-        <asp:DropDownList ID="cboHeadShape" runat="server" DataTextField="Name" DataValueField="ID" />
+        <asp:DropDownList ID="cboHeadShape" runat="server" DataTextField="Name" DataValueField="ID" Enabled="false" />
         <asp:Panel ID="pnlOrientation" runat="server" Enabled="false" />
-        <asp:Panel ID="pnlListShellMaterials" runat="server" />
-        <asp:Panel ID="pnlListHeadMaterials" runat="server" />
+        <asp:Panel ID="pnlListShellMaterials" runat="server" Enabled="false" />
+        <asp:Panel ID="pnlListHeadMaterials" runat="server" Enabled="false" />
       </ItemTemplate>
     </asp:TemplateField>
     <asp:TemplateField>

@@ -152,11 +152,13 @@ Partial Class _Default
         oBoot.oShellSet.Add(oShell)
         oBootSet.Add(oBoot)
 
-        _oBootManager.SaveNewBoot(oBootSet)
-        Me.CancelAddNewBoot()
+        ' After a failed save the new-boot controls stay open, so the user can try again or cancel.
+        If _oBootManager.SaveNewBoot(oBootSet) = True Then
+            Me.CancelAddNewBoot()
 
-        'Refresh the grid after a save
-        Me.LoadGrid()
+            'Refresh the grid after a save
+            Me.LoadGrid()
+        End If
 
     End Function
 
@@ -209,9 +211,11 @@ Partial Class _Default
         oBootSet.Add(oBoot)
         ' Rows are locked only when the business layer reports success. After a failed update the
         ' row stays editable, so the user can try again or cancel.
-        If _oBootManager.UpdateBoot(oBootSet) = True Then
+        Dim bSaved As Boolean = _oBootManager.UpdateBoot(oBootSet)
+        If bSaved = True Then
             Me.DisableAllDataRows()
         End If
+        Return bSaved
 
     End Function
 
@@ -223,6 +227,9 @@ Partial Class _Default
         Dim ibtnSaveBootRow As ImageButton
         Dim pnlOrientation As Panel
         Dim ibtnAddNewBoot As ImageButton
+        Dim cboHeadShape As DropDownList
+        Dim pnlListShellMaterials As Panel
+        Dim pnlListHeadMaterials As Panel
 
         For Each oRow In grdBoots.Rows()
             cboBootType = oRow.FindControl("cboBootType")
@@ -233,6 +240,15 @@ Partial Class _Default
 
             pnlOrientation = oRow.FindControl("pnlOrientation")
             pnlOrientation.Enabled = False
+
+            cboHeadShape = oRow.FindControl("cboHeadShape")
+            cboHeadShape.Enabled = False
+
+            pnlListShellMaterials = oRow.FindControl("pnlListShellMaterials")
+            pnlListShellMaterials.Enabled = False
+
+            pnlListHeadMaterials = oRow.FindControl("pnlListHeadMaterials")
+            pnlListHeadMaterials.Enabled = False
 
             ibtnSaveBootRow = oRow.FindControl("ibtnSaveBootRow")
             ibtnSaveBootRow.Visible = False

@@ -17,15 +17,8 @@ Public Class Boot
     End Sub
 
     Public Sub New(oHeadSet As HeadSet, oShellSet As ShellSet, iBootID As Integer, iBootTypeID As Integer, iVesselID As Integer)
-        Me._oHeadSet = New HeadSet
-        Me._oShellSet = New ShellSet
-
-        Dim oHead As New Head
-        Dim oShell As New Shell
-
-        ' Each set starts with one blank entry, as in the parameterless constructor.
-        Me._oHeadSet.Add(oHead)
-        Me._oShellSet.Add(oShell)
+        Me._oHeadSet = oHeadSet
+        Me._oShellSet = oShellSet
 
         Me._iBootID = iBootID
 

@@ -6,7 +6,7 @@ Public Class ShellSet
 
         ' A Nothing argument is skipped, so no null entries go in here.
         If oValue IsNot Nothing Then
-            MyBase.Add(oValue)
+            Return MyBase.Add(oValue)
         End If
 
     End Function
