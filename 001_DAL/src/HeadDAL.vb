@@ -20,7 +20,7 @@ Public Class HeadDAL
     ''' </summary>
     Dim strXMLDataPath As String = System.Configuration.ConfigurationManager.AppSettings("strXMLDataPath")
     ''' <summary>
-    ''' There is no Try block here, so errors from Open or Fill reach the caller.
+    ''' Errors from Open or Fill reach the caller, once an opened connection is closed.
     ''' </summary>
     Public Function GetAllMaterials() As DataSet
         Dim sqlCon As SqlConnection = objDALHelper.CreateDataConnection()
@@ -29,10 +29,13 @@ Public Class HeadDAL
         Dim oDS As DataSet = New DataSet
         sqlCon.Open()
         Dim sqlDA As SqlDataAdapter = New SqlDataAdapter(sqlComm)
-        sqlDA.Fill(oDS)
-        If Not sqlCon.State = ConnectionState.Closed Then
-            sqlCon.Close()
-        End If
+        Try
+            sqlDA.Fill(oDS)
+        Finally
+            If Not sqlCon.State = ConnectionState.Closed Then
+                sqlCon.Close()
+            End If
+        End Try
 
         sqlCon = Nothing
         sqlComm = Nothing
@@ -112,7 +115,7 @@ Public Class HeadDAL
     End Function
 
     ''' <summary>
-    ''' Lookup list. Errors from Open or Fill reach the caller.
+    ''' Lookup list. Errors from Open or Fill reach the caller, once an opened connection is closed.
     ''' </summary>
     Function GetAllLocations() As DataSet
         Dim sqlCon As SqlConnection = objDALHelper.CreateDataConnection()
@@ -121,10 +124,13 @@ Public Class HeadDAL
         Dim oDS As DataSet = New DataSet
         sqlCon.Open()
         Dim sqlDA As SqlDataAdapter = New SqlDataAdapter(sqlComm)
-        sqlDA.Fill(oDS)
-        If Not sqlCon.State = ConnectionState.Closed Then
-            sqlCon.Close()
-        End If
+        Try
+            sqlDA.Fill(oDS)
+        Finally
+            If Not sqlCon.State = ConnectionState.Closed Then
+                sqlCon.Close()
+            End If
+        End Try
 
         sqlCon = Nothing
         sqlComm = Nothing
@@ -134,7 +140,8 @@ Public Class HeadDAL
     End Function
 
     ''' <summary>
-    ''' Lookup list of head types. Errors from Open or Fill reach the caller.
+    ''' Lookup list of head types. Errors from Open or Fill reach the caller, once an opened
+    ''' connection is closed.
     ''' </summary>
     Public Function GetAllShapes() As DataSet
         Dim sqlCon As SqlConnection = objDALHelper.CreateDataConnection()
@@ -143,10 +150,13 @@ Public Class HeadDAL
         Dim oDS As DataSet = New DataSet
         sqlCon.Open()
         Dim sqlDA As SqlDataAdapter = New SqlDataAdapter(sqlComm)
-        sqlDA.Fill(oDS)
-        If Not sqlCon.State = ConnectionState.Closed Then
-            sqlCon.Close()
-        End If
+        Try
+            sqlDA.Fill(oDS)
+        Finally
+            If Not sqlCon.State = ConnectionState.Closed Then
+                sqlCon.Close()
+            End If
+        End Try
 
         sqlCon = Nothing
         sqlComm = Nothing
@@ -165,26 +175,29 @@ Public Class HeadDAL
         SqlCon.Open()
         Dim sqlDA As SqlDataAdapter = New SqlDataAdapter(sqlComm)
 
-        With sqlComm
-            ' Each VarChar parameter is sized to the length of its own value. For example, "steel"
-            ' gives size 5 and is sent as "STEEL". Nothing gives size 0.
-            .Parameters.Add("@NewMaterialName", SqlDbType.VarChar, Len(strMaterialName))
-            .Parameters("@NewMaterialName").Value = strMaterialName.ToUpper()
-            .Parameters.Add("@NewDescription", SqlDbType.VarChar, Len(strMaterialDescription))
-            .Parameters("@NewDescription").Value = If(strMaterialDescription, "").ToUpper()
-            .Parameters.Add("@NewComments", SqlDbType.VarChar, Len(strComments))
-            .Parameters("@NewComments").Value = If(strComments, "").ToUpper()
-            .Parameters.Add("@NewMaterialTypeId", SqlDbType.Int)
-            .Parameters("@NewMaterialTypeId").Direction = ParameterDirection.Output
+        Try
+            With sqlComm
+                ' Each VarChar parameter is sized to the length of its own value. For example,
+                ' "steel" gives size 5 and is sent as "STEEL". Nothing gives size 0.
+                .Parameters.Add("@NewMaterialName", SqlDbType.VarChar, Len(strMaterialName))
+                .Parameters("@NewMaterialName").Value = strMaterialName.ToUpper()
+                .Parameters.Add("@NewDescription", SqlDbType.VarChar, Len(strMaterialDescription))
+                .Parameters("@NewDescription").Value = If(strMaterialDescription, "").ToUpper()
+                .Parameters.Add("@NewComments", SqlDbType.VarChar, Len(strComments))
+                .Parameters("@NewComments").Value = If(strComments, "").ToUpper()
+                .Parameters.Add("@NewMaterialTypeId", SqlDbType.Int)
+                .Parameters("@NewMaterialTypeId").Direction = ParameterDirection.Output
 
-            ' There is no Try block, so a failed insert throws to the caller before the output id
-            ' is read.
-            .ExecuteNonQuery()
-            iID = .Parameters("@NewMaterialTypeId").Value
-        End With
-        If Not SqlCon.State = ConnectionState.Closed Then
-            SqlCon.Close()
-        End If
+                ' A failed insert throws to the caller, once the connection is closed, before the
+                ' output id is read.
+                .ExecuteNonQuery()
+                iID = .Parameters("@NewMaterialTypeId").Value
+            End With
+        Finally
+            If Not SqlCon.State = ConnectionState.Closed Then
+                SqlCon.Close()
+            End If
+        End Try
 
         SqlCon = Nothing
         sqlComm = Nothing

@@ -22,10 +22,13 @@ Public Class ShellDAL
 
         oConn.Open()
         oDA = New SqlClient.SqlDataAdapter(oCmd)
-        oDA.Fill(oDS)
-        If oConn.State <> ConnectionState.Closed Then
-            oConn.Close()
-        End If
+        Try
+            oDA.Fill(oDS)
+        Finally
+            If oConn.State <> ConnectionState.Closed Then
+                oConn.Close()
+            End If
+        End Try
         oConn = Nothing
         oCmd = Nothing
         oDA = Nothing
@@ -47,29 +50,31 @@ Public Class ShellDAL
         oConn.Open()
         oDA = New SqlClient.SqlDataAdapter(oCmd)
 
-        ' The parameter size equals the text length, so "Steel" is sent as VarChar(5) with the
-        ' value "STEEL".
-        oCmd.Parameters.Add("@NewMaterialName", SqlDbType.VarChar, Len(strMaterialName))
-        ' Unlike the two optional values, the name is not defaulted, so a Nothing name throws here
-        ' before the procedure runs.
-        oCmd.Parameters("@NewMaterialName").Value = strMaterialName.ToUpper
-        oCmd.Parameters.Add("@NewDescription", SqlDbType.VarChar, Len(strMaterialDescription))
-        oCmd.Parameters("@NewDescription").Value = If(strMaterialDescription, "").ToUpper
-        oCmd.Parameters.Add("@NewComments", SqlDbType.VarChar, Len(strComments))
-        oCmd.Parameters("@NewComments").Value = If(strComments, "").ToUpper
+        Try
+            ' The parameter size equals the text length, so "Steel" is sent as VarChar(5) with the
+            ' value "STEEL".
+            oCmd.Parameters.Add("@NewMaterialName", SqlDbType.VarChar, Len(strMaterialName))
+            ' Unlike the two optional values, the name is not defaulted, so a Nothing name throws
+            ' here before the procedure runs.
+            oCmd.Parameters("@NewMaterialName").Value = strMaterialName.ToUpper
+            oCmd.Parameters.Add("@NewDescription", SqlDbType.VarChar, Len(strMaterialDescription))
+            oCmd.Parameters("@NewDescription").Value = If(strMaterialDescription, "").ToUpper
+            oCmd.Parameters.Add("@NewComments", SqlDbType.VarChar, Len(strComments))
+            oCmd.Parameters("@NewComments").Value = If(strComments, "").ToUpper
 
-        oCmd.Parameters.Add("@NewMaterialTypeId", SqlDbType.Int)
-        oCmd.Parameters("@NewMaterialTypeId").Direction = ParameterDirection.Output
+            oCmd.Parameters.Add("@NewMaterialTypeId", SqlDbType.Int)
+            oCmd.Parameters("@NewMaterialTypeId").Direction = ParameterDirection.Output
 
-        oCmd.ExecuteNonQuery()
+            oCmd.ExecuteNonQuery()
 
-        ' This is read only after ExecuteNonQuery, because output values are filled in once the
-        ' call has completed.
-        iNewMaterialTypeId = oCmd.Parameters("@NewMaterialTypeId").Value
-
-        If oConn.State <> ConnectionState.Closed Then
-            oConn.Close()
-        End If
+            ' This is read only after ExecuteNonQuery, because output values are filled in once
+            ' the call has completed.
+            iNewMaterialTypeId = oCmd.Parameters("@NewMaterialTypeId").Value
+        Finally
+            If oConn.State <> ConnectionState.Closed Then
+                oConn.Close()
+            End If
+        End Try
         oConn = Nothing
         oCmd = Nothing
         oDA = Nothing
