@@ -51,7 +51,6 @@ Public Class BootDAL
         sqlComm.Parameters("@DataLevel").Value = 1
 
 
-        Dim oBoot As New BusinessEntity.Boot
         Try
             sqlCon.Open()
             sqlDA.Fill(oDs)

@@ -58,7 +58,6 @@ Public Class HeadDAL
         sqlComm.Parameters.Add("@VesselId", SqlDbType.Int)
         sqlComm.Parameters("@VesselId").Value = _iVesselID
 
-        Dim oHead As New BusinessEntity.Head
         Try
             sqlCon.Open()
             sqlDA.Fill(oDS)

@@ -221,8 +221,6 @@ Public Class ShellDAL
         oCmd.Parameters.Add("@VesselId", SqlDbType.Int)
         oCmd.Parameters("@VesselId").Value = _iVesselID
 
-        Dim oShell As New BusinessEntity.Shell
-
         Try
 
             oConn.Open()
