@@ -117,13 +117,10 @@ Partial Class _Default
     Public Function SaveNewBoot() As Integer
         Dim oBoot As New Boot
         Dim oBootSet As New BootSet
-        Dim oHeadSet As New HeadSet
-        Dim oShellSet As New ShellSet
 
         Dim oHead As New Head
         Dim oShell As New Shell
 
-        Dim hfBootID As HiddenField = grdBoots.FooterRow.FindControl("hfBootID")
         Dim hfHeadID As HiddenField = grdBoots.FooterRow.FindControl("hfHeadID")
         Dim hfShellID As HiddenField = grdBoots.FooterRow.FindControl("hfShellID")
 
@@ -165,8 +162,6 @@ Partial Class _Default
     Public Function SaveBootRow(iCurrentIndex As Integer) As Boolean
         Dim oBoot As New Boot
         Dim oBootSet As New BootSet
-        Dim oHeadSet As New HeadSet
-        Dim oShellSet As New ShellSet
 
         Dim oHead As New Head
         Dim oShell As New Shell
@@ -284,14 +279,7 @@ Partial Class _Default
         e As System.Web.UI.WebControls.GridViewRowEventArgs) _
         Handles grdBoots.RowDataBound
 
-        Dim iNumRows As Integer = 0
         Dim oHeadMgr As New HeadManager
-
-        Dim oRow As GridViewRow
-
-        For Each oRow In grdBoots.Rows()
-            iNumRows = iNumRows + 1
-        Next
 
         If _oLookupLists Is Nothing Then
             Dim oBootTypes As DataSet = _oBootManager.GetBootTypes()
@@ -299,7 +287,8 @@ Partial Class _Default
                 {"cboBootType", oBootTypes}, {"cboNewBootType", oBootTypes},
                 {"cboListHeadLocations", oHeadMgr.GetAllLocations()}, {"cboHeadShape", oHeadMgr.GetAllShapes()}}
         End If
-        ' Data rows hold the first three lists and the footer the last; other rows hold none.
+        ' Data rows hold cboBootType, cboListHeadLocations and cboHeadShape, and the footer
+        ' cboNewBootType; other rows hold none.
         For Each oList As KeyValuePair(Of String, DataSet) In _oLookupLists
             Dim cboList As DropDownList = e.Row.FindControl(oList.Key)
             If cboList IsNot Nothing Then
