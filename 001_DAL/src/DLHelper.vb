@@ -60,10 +60,6 @@ Public Class DLHelper
     Public Sub AppendParameter(ByRef cmd As SqlCommand, ByVal ParamName As String, ByVal ParamValue As Object, ByVal ParamType As SqlDbType, ByVal Size As Integer, Optional ByVal direction As ParameterDirection = ParameterDirection.Input)
         Dim param As New SqlParameter(ParamName, ParamType)
         If Not ParamValue Is Nothing Then
-            If String.Compare("datetime", ParamValue.GetType().Name, True) = 0 Or _
-                 String.Compare("date", ParamValue.GetType().Name, True) = 0 Then
-                If ParamValue Is Nothing Then ParamValue = Nothing
-            End If
             param.Value = ParamValue
 
             param.Size = Size
